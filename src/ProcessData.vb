@@ -243,7 +243,7 @@ Public Class ProcessData
         sr.Close()
         jstore = JavaScriptSerializer.Deserialize(Of jsonStore)(strJsonDecryptData)
 
-        dtOriginal = Me.funConvertToDataTable(jstore.Data)
+        dtOriginal = Me.funConvertToDataTable(JavaScriptSerializer.ConvertToType(Of Object())(jstore.Data))
         Me.funGetProcessData(dtOriginal, dtSave)
         Me.funWriteIntoTempDataFile(jstore, dtSave)
         strJson = JavaScriptSerializer.Serialize(jstore)
