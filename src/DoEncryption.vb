@@ -6,10 +6,11 @@ Imports System.IO
 Public Class DoEncryption
 
     Private Shared mRc2 As System.Security.Cryptography.Rijndael
-    Private Shared ByteConvert As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
+    Private Shared mMacKey As Byte() = New System.Security.Cryptography.HMACSHA256().Key
+    Private Shared ByteConvert As System.Text.UTF8Encoding = New System.Text.UTF8Encoding()
 
     ''' <summary>
-    ''' The key and IV exist only for this process, so output cannot be decrypted after a restart.
+    ''' The keys exist only for this process, so output cannot be decrypted after a restart.
     ''' </summary>
     Shared Sub New()
         Try
@@ -24,19 +25,23 @@ Public Class DoEncryption
         Dim rmCrypto As System.Security.Cryptography.Rijndael = System.Security.Cryptography.Rijndael.Create()
         Dim _
         encryptor As System.Security.Cryptography.ICryptoTransform = _
-            rmCrypto.CreateEncryptor(mRc2.Key, mRc2.IV)
+            rmCrypto.CreateEncryptor(mRc2.Key, rmCrypto.IV)
+        ' Each message gets its own random IV, written ahead of the ciphertext.
+        mStream.Write(rmCrypto.IV, 0, rmCrypto.IV.Length)
 
         Dim mCrStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography. _
             CryptoStream(mStream, encryptor, _
             System.Security.Cryptography.CryptoStreamMode.Write)
 
-        ' ASCII turns each non-ASCII character into "?", so such text does not round-trip.
         Dim bEncrypt As Byte() = ByteConvert.GetBytes(Str)
 
         mCrStream.Write(bEncrypt, 0, bEncrypt.Length)
         ' Writes the padded last block, which ToArray would otherwise miss. Five bytes become one
-        ' 16-byte block, or 24 Base64 characters.
+        ' 16-byte block.
         mCrStream.FlushFinalBlock()
+        ' An HMAC of the IV and ciphertext follows them, so a changed token is refused.
+        Dim mac As Byte() = New System.Security.Cryptography.HMACSHA256(mMacKey).ComputeHash(mStream.ToArray())
+        mStream.Write(mac, 0, mac.Length)
 
         Dim enc As String = Convert.ToBase64String(mStream.ToArray())
 
@@ -49,11 +54,22 @@ Public Class DoEncryption
     Public Shared Function GetDecryptionString(ByVal StrEncrypted As String) As String
 
         Dim bDecrypt As Byte() = Convert.FromBase64String(StrEncrypted)
-        Dim mStream As System.IO.MemoryStream = New System.IO.MemoryStream(bDecrypt)
+        ' The token is IV, ciphertext and a 32-byte HMAC of both; a token whose HMAC differs is refused.
+        Dim ivLength As Integer = mRc2.IV.Length
+        Dim macStart As Integer = bDecrypt.Length - 32
+        Dim mac As Byte() = New System.Security.Cryptography.HMACSHA256(mMacKey).ComputeHash(bDecrypt, 0, macStart)
+        Dim diff As Integer = 0
+        For i As Integer = 0 To 31
+            diff = diff Or (mac(i) Xor bDecrypt(macStart + i))
+        Next
+        If diff <> 0 Then
+            Throw New System.Security.Cryptography.CryptographicException("The token has been changed.")
+        End If
+        Dim mStream As System.IO.MemoryStream = New System.IO.MemoryStream(bDecrypt, ivLength, macStart - ivLength)
         Dim rmCrypto As System.Security.Cryptography.Rijndael = System.Security.Cryptography.Rijndael.Create()
         Dim _
         decryptor As System.Security.Cryptography.ICryptoTransform = _
-            rmCrypto.CreateDecryptor(mRc2.Key, mRc2.IV)
+            rmCrypto.CreateDecryptor(mRc2.Key, bDecrypt.Take(ivLength).ToArray())
 
         Dim mCrStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography. _
             CryptoStream(mStream, decryptor, _

@@ -353,7 +353,7 @@ Public Class ProcessData
                 with_row = tb(r("RowNo")) 'In postdata, we have a row in the original.
 
                 For j = 0 To dtOriginal.Columns.Count - 1
-                    If r(j) <> with_row(dtOriginal.Columns(j).ColumnName) Then
+                    If r(j).ToString() <> with_row(dtOriginal.Columns(j).ColumnName).ToString() Then
                         found = True
                     End If
                 Next

@@ -25,11 +25,16 @@ Public Class JobTests
 
     <Fact>
     Public Sub EncryptionRoundTripsTextLongerThanOneBlock()
-        Dim text As String = "/tmp/grid/temp data file 0123456789.json"
+        Dim text As String = "/tmp/grid/temp data file José 0123456789.json"
         Dim token As String = DoEncryption.GetEncryptionString(text)
         Assert.NotEqual(text, token)
-        Assert.Equal(48, Convert.FromBase64String(token).Length)
+        Assert.Equal(16 + 48 + 32, Convert.FromBase64String(token).Length)
         Assert.Equal(text, DoEncryption.GetDecryptionString(token))
+
+        ' Each token has its own IV, and a changed token is refused.
+        Assert.NotEqual(token, DoEncryption.GetEncryptionString(text))
+        Dim changed As String = If(token(0) = "A"c, "B", "A") & token.Substring(1)
+        Assert.Throws(Of Security.Cryptography.CryptographicException)(Function() DoEncryption.GetDecryptionString(changed))
     End Sub
 
     <Fact>
@@ -39,6 +44,11 @@ Public Class JobTests
         Assert.Equal("1=Anna", seen("update"))
         Assert.Equal("2=Bob", seen("delete"))
         Assert.Equal("4=Dee", seen("add"))
+
+        ' A cell posted as null is compared as empty.
+        seen = Save("[{""RowNo"":""1"",""Name"":null}]", TempDataToken(Store))
+        Assert.Equal("1=", seen("update"))
+        Assert.Equal("2=Bob;3=Cid", seen("delete"))
     End Sub
 
     <Fact>
