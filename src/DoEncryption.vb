@@ -5,7 +5,7 @@ Imports System.IO
 
 Public Class DoEncryption
 
-    Private Shared mRc2 As System.Security.Cryptography.Rijndael
+    Private Shared mRijndael As System.Security.Cryptography.Rijndael
     Private Shared mMacKey As Byte() = New System.Security.Cryptography.HMACSHA256().Key
     Private Shared ByteConvert As System.Text.UTF8Encoding = New System.Text.UTF8Encoding()
 
@@ -14,7 +14,7 @@ Public Class DoEncryption
     ''' </summary>
     Shared Sub New()
         Try
-            mRc2 = System.Security.Cryptography.Rijndael.Create()
+            mRijndael = System.Security.Cryptography.Rijndael.Create()
         Catch ex As System.Exception
         End Try
     End Sub
@@ -25,7 +25,7 @@ Public Class DoEncryption
         Dim rmCrypto As System.Security.Cryptography.Rijndael = System.Security.Cryptography.Rijndael.Create()
         Dim _
         encryptor As System.Security.Cryptography.ICryptoTransform = _
-            rmCrypto.CreateEncryptor(mRc2.Key, rmCrypto.IV)
+            rmCrypto.CreateEncryptor(mRijndael.Key, rmCrypto.IV)
         ' Each message gets its own random IV, written ahead of the ciphertext.
         mStream.Write(rmCrypto.IV, 0, rmCrypto.IV.Length)
 
@@ -55,7 +55,7 @@ Public Class DoEncryption
 
         Dim bDecrypt As Byte() = Convert.FromBase64String(StrEncrypted)
         ' The token is IV, ciphertext and a 32-byte HMAC of both; a token whose HMAC differs is refused.
-        Dim ivLength As Integer = mRc2.IV.Length
+        Dim ivLength As Integer = mRijndael.IV.Length
         Dim macStart As Integer = bDecrypt.Length - 32
         Dim mac As Byte() = New System.Security.Cryptography.HMACSHA256(mMacKey).ComputeHash(bDecrypt, 0, macStart)
         Dim diff As Integer = 0
@@ -69,7 +69,7 @@ Public Class DoEncryption
         Dim rmCrypto As System.Security.Cryptography.Rijndael = System.Security.Cryptography.Rijndael.Create()
         Dim _
         decryptor As System.Security.Cryptography.ICryptoTransform = _
-            rmCrypto.CreateDecryptor(mRc2.Key, bDecrypt.Take(ivLength).ToArray())
+            rmCrypto.CreateDecryptor(mRijndael.Key, bDecrypt.Take(ivLength).ToArray())
 
         Dim mCrStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography. _
             CryptoStream(mStream, decryptor, _
