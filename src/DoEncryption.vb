@@ -23,8 +23,7 @@ Public Class DoEncryption
 
         Dim mStream As System.IO.MemoryStream = New System.IO.MemoryStream()
         Dim rmCrypto As System.Security.Cryptography.Rijndael = System.Security.Cryptography.Rijndael.Create()
-        Dim _
-        encryptor As System.Security.Cryptography.ICryptoTransform = _
+        Dim encryptor As System.Security.Cryptography.ICryptoTransform = _
             rmCrypto.CreateEncryptor(mRijndael.Key, rmCrypto.IV)
         ' Each message gets its own random IV, written ahead of the ciphertext.
         mStream.Write(rmCrypto.IV, 0, rmCrypto.IV.Length)
@@ -67,8 +66,7 @@ Public Class DoEncryption
         End If
         Dim mStream As System.IO.MemoryStream = New System.IO.MemoryStream(bDecrypt, ivLength, macStart - ivLength)
         Dim rmCrypto As System.Security.Cryptography.Rijndael = System.Security.Cryptography.Rijndael.Create()
-        Dim _
-        decryptor As System.Security.Cryptography.ICryptoTransform = _
+        Dim decryptor As System.Security.Cryptography.ICryptoTransform = _
             rmCrypto.CreateDecryptor(mRijndael.Key, bDecrypt.Take(ivLength).ToArray())
 
         Dim mCrStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography. _
@@ -77,16 +75,15 @@ Public Class DoEncryption
 
         ' VB sizes the array to Length + 1, so it always exceeds the plaintext and the unused tail
         ' stays zero.
-        Dim Decrptd(bDecrypt.Length) As Byte
-        mCrStream.Read(Decrptd, 0, Decrptd.Length)
+        Dim Decrypted(bDecrypt.Length) As Byte
+        mCrStream.Read(Decrypted, 0, Decrypted.Length)
 
-        Dim ret As String = ByteConvert.GetString(Decrptd)
+        Dim ret As String = ByteConvert.GetString(Decrypted)
         mStream.Close()
         mCrStream.Close()
 
         ' Removes that zero tail, along with any NUL characters the original text held.
-        Return _
-            ret.Replace(ChrW(0), "")
+        Return ret.Replace(ChrW(0), "")
     End Function
 
 End Class
