@@ -2,7 +2,7 @@ Imports System.Web.Script.Serialization
 Public Class JSONHelper
     Private _success As Boolean
     Private _error As String
-    Private _totlalcount As Integer
+    Private _totalcount As Integer
     Private _tempdatafile As String
     Private _items As New List(Of Dictionary(Of String, Object))
     Private _item As New Dictionary(Of String, Object)
@@ -25,12 +25,12 @@ Public Class JSONHelper
         End Set
     End Property
 
-    Public Property totlalCount() As Integer
+    Public Property TotalCount() As Integer
         Get
-            Return _totlalcount
+            Return _totalcount
         End Get
         Set(ByVal value As Integer)
-            _totlalcount = value
+            _totalcount = value
         End Set
     End Property
 
@@ -56,7 +56,7 @@ Public Class JSONHelper
         Dim store As New Dictionary(Of String, Object)
         store.Add("success", _success)
         store.Add("error", _error)
-        store.Add("totalCount", _totlalcount)
+        store.Add("totalCount", _totalcount)
         store.Add("TempDataFile", _tempdatafile)
         store.Add("data", _items)
         Return New JavaScriptSerializer().Serialize(store)

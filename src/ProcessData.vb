@@ -223,7 +223,7 @@ Public Class ProcessData
         Dim dtOriginal As DataTable
         Dim dtSave As DataTable
         Dim JavaScriptSerializer As JavaScriptSerializer
-        Dim jsonArray As New Object
+        Dim jsonArray As Object
         Dim sr As StreamReader
         Dim strJson As String
         Dim strJsonDecryptData As String
@@ -238,7 +238,6 @@ Public Class ProcessData
 
         strJsonDecrypt = jalviLin.DoEncryption.GetDecryptionString(strTempDataFile)
         sr = New StreamReader(strJsonDecrypt)
-        strJsonDecryptData = String.Empty
         strJsonDecryptData = sr.ReadLine()
         sr.Close()
         jstore = JavaScriptSerializer.Deserialize(Of jsonStore)(strJsonDecryptData)
@@ -291,13 +290,12 @@ Public Class ProcessData
         Dim myJsonHelper As JSONHelper
         Dim myStringJSON As String
         Dim sw As StreamWriter
-        Dim TotalCount As Integer = jstore.TotalCount
 
         myJsonHelper = New JSONHelper()
         myJsonHelper.success = jstore.Success
         myJsonHelper.TempDataFile = jstore.TempDataFile
         myJsonHelper.error = jstore.Error
-        myJsonHelper.totlalCount = TotalCount
+        myJsonHelper.TotalCount = jstore.TotalCount
 
         If dtSave IsNot Nothing AndAlso dtSave.Rows.Count > 0 Then
             For i As Integer = 0 To dtSave.Rows.Count - 1
